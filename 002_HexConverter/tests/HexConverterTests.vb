@@ -1,0 +1,42 @@
+Imports Xunit
+
+Public Class HexConverterTests
+
+    <Fact>
+    Public Sub TextAndDataBecomeOneRunOfByteReversedWords()
+        Dim dump As String =
+            "t.o:     file format elf32-tradbigmips" & vbLf & vbLf &
+            "Contents of section .text:" & vbLf &
+            " 0000 12345678 9abcdef0 00000001 00000002  .4Vx............" & vbLf &
+            " 0010 00000003 00000004 00000005 00000006  ................" & vbLf &
+            "Contents of section .data:" & vbLf &
+            " 0020 0a0b0c0d                             ...." & vbLf
+
+        Assert.Equal("@00000000" & vbCrLf & "78563412" & vbCrLf & "F0DEBC9A" & vbCrLf &
+                     "01000000" & vbCrLf & "02000000" & vbCrLf & "03000000" & vbCrLf &
+                     "04000000" & vbCrLf & "05000000" & vbCrLf & "06000000" & vbCrLf &
+                     "0D0C0B0A" & vbCrLf,
+                     HexConverter.GenerateHexOutput(dump))
+    End Sub
+
+    <Fact>
+    Public Sub SectionsGapsAndRowEndsFollowTheirRules()
+        ' The full .text row has no text column; the short last row ends at its text column.
+        ' .comment is dropped, and .sdata at 0100 starts a new address line.
+        Dim dump As String =
+            "Contents of section .text:" & vbLf &
+            " 0000 11111111 22222222 33333333 44444444" & vbLf &
+            " 0010 55555555 66666666  wwww" & vbLf &
+            "Contents of section .comment:" & vbLf &
+            " 0000 00474343 3a202847  .GCC: (G" & vbLf &
+            "Contents of section .sdata:" & vbLf &
+            " 0100 aabbccdd                             ...." & vbLf
+
+        Assert.Equal("@00000000" & vbCrLf & "11111111" & vbCrLf & "22222222" & vbCrLf &
+                     "33333333" & vbCrLf & "44444444" & vbCrLf & "55555555" & vbCrLf &
+                     "66666666" & vbCrLf &
+                     "@00000100" & vbCrLf & "DDCCBBAA" & vbCrLf,
+                     HexConverter.GenerateHexOutput(dump))
+    End Sub
+
+End Class
