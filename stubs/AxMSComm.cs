@@ -33,8 +33,9 @@ namespace AxMSCommLib
         static extern int close(int fd);
 
         int fd = -1;
-        byte[] unwritten = new byte[0];
+        readonly List<byte> unwritten = new List<byte>();
         readonly List<byte> received = new List<byte>();
+        readonly byte[] readBuffer = new byte[4096];
         readonly Timer poll = new Timer();
 
         public AxMSComm()
@@ -80,7 +81,7 @@ namespace AxMSCommLib
                     poll.Stop();
                     close(fd);
                     fd = -1;
-                    unwritten = new byte[0];
+                    unwritten.Clear();
                 }
             }
         }
@@ -90,11 +91,7 @@ namespace AxMSCommLib
         {
             set
             {
-                byte[] data = (byte[])value;
-                byte[] all = new byte[unwritten.Length + data.Length];
-                unwritten.CopyTo(all, 0);
-                data.CopyTo(all, unwritten.Length);
-                unwritten = all;
+                unwritten.AddRange((byte[])value);
                 WritePort();
             }
         }
@@ -105,7 +102,7 @@ namespace AxMSCommLib
             get
             {
                 WritePort();
-                return (short)unwritten.Length;
+                return (short)unwritten.Count;
             }
         }
 
@@ -123,25 +120,20 @@ namespace AxMSCommLib
 
         void WritePort()
         {
-            if (fd < 0 || unwritten.Length == 0)
+            if (fd < 0 || unwritten.Count == 0)
                 return;
-            int count = (int)write(fd, unwritten, (IntPtr)unwritten.Length);
+            int count = (int)write(fd, unwritten.ToArray(), (IntPtr)unwritten.Count);
             if (count > 0)
-            {
-                byte[] rest = new byte[unwritten.Length - count];
-                Array.Copy(unwritten, count, rest, 0, rest.Length);
-                unwritten = rest;
-            }
+                unwritten.RemoveRange(0, count);
         }
 
         void ReadPort()
         {
-            byte[] buffer = new byte[4096];
             int count;
-            while (fd >= 0 && (count = (int)read(fd, buffer, (IntPtr)buffer.Length)) > 0)
+            while (fd >= 0 && (count = (int)read(fd, readBuffer, (IntPtr)readBuffer.Length)) > 0)
             {
                 for (int i = 0; i < count; i++)
-                    received.Add(buffer[i]);
+                    received.Add(readBuffer[i]);
             }
         }
 
