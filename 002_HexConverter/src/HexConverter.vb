@@ -238,10 +238,10 @@ Public Class HexConverter
                     bInCont = False
                 End If
             Else
-                If Regex.IsMatch(arrInputs(iCounter), "^[0-9A-F]{4,8}$") Then
+                If bInCont And Regex.IsMatch(arrInputs(iCounter), "^[0-9A-F]{4,8}$") Then
                     ' When a row already holds its address and four words (iNib is 5), a hex
                     ' token is stepped back over so the next pass reads it as the next row's
-                    ' address.
+                    ' address. Once the section's contents have ended, it is skipped.
                     iCounter = iCounter - 1
                 End If
                 iNib = 0

@@ -37,6 +37,24 @@ Public Class HexConverterTests
                      "66666666" & vbCrLf &
                      "@00000100" & vbCrLf & "DDCCBBAA" & vbCrLf,
                      HexConverter.GenerateHexOutput(dump))
+
+        ' A dropped section's text column holds hex-looking words ("2006", "1234"); they and
+        ' the rows after them are skipped, and the call returns.
+        dump =
+            "Contents of section .text:" & vbLf &
+            " 0000 11111111 22222222 33333333 44444444  ................" & vbLf &
+            "Contents of section .rodata:" & vbLf &
+            " 0000 59656172 20323030 3620646f 6e652c20  Year 2006 done, " & vbLf &
+            " 0010 616c6c20 31323334 20746573 74732070  all 1234 tests p" & vbLf &
+            " 0020 61737365 640a0000 00000000 00000000  assed..........." & vbLf &
+            "Contents of section .data:" & vbLf &
+            " 0000 0a0b0c0d                             ...." & vbLf
+        Dim run As Task(Of String) = Task.Run(Function() HexConverter.GenerateHexOutput(dump))
+        Assert.True(run.Wait(TimeSpan.FromSeconds(5)), "GenerateHexOutput did not return")
+        Assert.Equal("@00000000" & vbCrLf & "11111111" & vbCrLf & "22222222" & vbCrLf &
+                     "33333333" & vbCrLf & "44444444" & vbCrLf &
+                     "@00000000" & vbCrLf & "0D0C0B0A" & vbCrLf,
+                     run.Result)
     End Sub
 
 End Class
