@@ -219,8 +219,9 @@ Public Class HexConverter
                 If Regex.IsMatch(arrInputs(iCounter), "^[0-9A-F]{4,8}$") Then
                     ' Each word is stored as "SECTION@ADDRESS:WORD", for example
                     ' "TEXT@00000100:1234ABCD", and split back apart on "@" and ":" below, so
-                    ' a section name must not contain "@".
-                    hashSections.Add(strSection & "@" & Hex(iAddress).PadLeft(8, CChar("0")) & ":" & arrInputs(iCounter).PadLeft(8, CChar("0")))
+                    ' a section name must not contain "@". A short last word is padded on the
+                    ' right, so "9ABC" keeps its bytes 9A and BC at the word's first addresses.
+                    hashSections.Add(strSection & "@" & Hex(iAddress).PadLeft(8, CChar("0")) & ":" & arrInputs(iCounter).PadRight(8, CChar("0")))
                     If Not hashAddressRanges.ContainsKey(strSection) Then
                         hashAddressRanges.Add(strSection, iAddress)
                     End If

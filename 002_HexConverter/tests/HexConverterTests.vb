@@ -10,12 +10,12 @@ Public Class HexConverterTests
             " 0000 12345678 9abcdef0 00000001 00000002  .4Vx............" & vbLf &
             " 0010 00000003 00000004 00000005 00000006  ................" & vbLf &
             "Contents of section .data:" & vbLf &
-            " 0020 0a0b0c0d                             ...." & vbLf
+            " 0020 0a0b0c0d 0e0f                        ......" & vbLf
 
         Assert.Equal("@00000000" & vbCrLf & "78563412" & vbCrLf & "F0DEBC9A" & vbCrLf &
                      "01000000" & vbCrLf & "02000000" & vbCrLf & "03000000" & vbCrLf &
                      "04000000" & vbCrLf & "05000000" & vbCrLf & "06000000" & vbCrLf &
-                     "0D0C0B0A" & vbCrLf,
+                     "0D0C0B0A" & vbCrLf & "00000F0E" & vbCrLf,
                      HexConverter.GenerateHexOutput(dump))
     End Sub
 
