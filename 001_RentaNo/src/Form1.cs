@@ -121,9 +121,10 @@ namespace RentaNo
             commandList.Clear();
             GC.Collect();
 
+            StreamReader fileIn = null;
             try
             {
-                StreamReader fileIn = new StreamReader(fileName);
+                fileIn = new StreamReader(fileName);
                 string reader = fileIn.ReadToEnd();
 
                 // Only a name ending in lowercase ".dump" is converted first. Any other file is
@@ -246,6 +247,13 @@ namespace RentaNo
             }
             catch (Exception exp)
             {
+                // The file is closed where reading or converting threw, and a failed load leaves
+                // nothing to write, not the packets read before the fault.
+                if (fileIn != null)
+                    fileIn.Close();
+                commandList.Clear();
+                fileLoaded = false;
+                cmdWrite.Enabled = false;
                 lblStatus.Text = "Failed to open file.";
 
                 txtSysLog.Text = txtSysLog.Text + "Failed to open file \""+fileName+"\"\r\n";
@@ -1000,7 +1008,8 @@ namespace RentaNo
         /// <summary>
         /// Sends each 5-byte packet in list order. It clears the system log first, so only this
         /// send's lines remain. With the port closed it only sets the status; the Connect button
-        /// caption is the only open/closed flag.
+        /// caption is the open/closed flag it starts from. Once a send has begun, a closed port,
+        /// as after Disconnect, ends it with the same status.
         /// </summary>
         void sendCommands(ArrayList commandList)
         {
@@ -1011,6 +1020,9 @@ namespace RentaNo
             txtSysLog.Text = "";
             if (comConnect.Text == "Disconnect")
             {
+                // Load, Write and Send Instruction are off until the list is sent, as the window
+                // handles its messages meanwhile.
+                cmdLoad.Enabled = groupBox2.Enabled = groupBox4.Enabled = false;
                 for (int i = 0; i < commandList.Count; i++)
                 {
                     if (((byte[])commandList[i])[0] == 0)
@@ -1027,13 +1039,16 @@ namespace RentaNo
                     }
 
                     comCtl.Output = (byte[])commandList[i];
-                    // Spins on the UI thread until MSComm's output buffer is empty. Packets
-                    // therefore leave strictly one after another, and no window messages are
-                    // handled until the list is done.
-                    while (comCtl.OutBufferCount > 0)
+                    // Waits until MSComm's output buffer is empty, so packets leave strictly one
+                    // after another. The window handles its messages meanwhile, so Disconnect, or
+                    // closing the window, ends a send that the board never takes.
+                    while (comCtl.PortOpen && comCtl.OutBufferCount > 0)
                     {
-
+                        Application.DoEvents();
+                        System.Threading.Thread.Sleep(1);
                     }
+                    if (!comCtl.PortOpen)
+                        break;
 
                     // Percentage of packets sent, within the ProgressBar's default 0..100 range.
                     // Packet 3 of 7 gives 3 / 7 * 100 = 42.86, shown as 42. The cap at 1 keeps
@@ -1056,6 +1071,12 @@ namespace RentaNo
                         + ((byte[])commandList[i])[2].ToString("X2") + " "
                         + ((byte[])commandList[i])[3].ToString("X2") + " "
                         + ((byte[])commandList[i])[4].ToString("X2") + " \r\n";
+                }
+                cmdLoad.Enabled = groupBox2.Enabled = groupBox4.Enabled = true;
+                if (!comCtl.PortOpen)
+                {
+                    lblStatus.Text = "Serial port not open.";
+                    return;
                 }
                 txtSysLog.Text = txtSysLog.Text + "Send completed. Commands sent: " + commandList.Count + "\r\n";
                 lblStatus.Text = "Write operation completed";
@@ -1102,6 +1123,8 @@ namespace RentaNo
                     comCtl.InputLen = 0;
                     // Kept false so that 0x00 bytes reach OnComm as data.
                     comCtl.NullDiscard = false;
+                    // Taken off first, so a reconnect or a retried open leaves it attached once.
+                    comCtl.OnComm -= new System.EventHandler(this.OnComm);
                     comCtl.OnComm += new System.EventHandler(this.OnComm);
 
                     comCtl.PortOpen = true;

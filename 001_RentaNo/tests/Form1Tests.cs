@@ -5,6 +5,7 @@ using System.Diagnostics;
 using System.IO;
 using System.Linq;
 using System.Reflection;
+using System.Runtime.InteropServices;
 using System.Threading;
 using System.Windows.Forms;
 using Xunit;
@@ -20,11 +21,15 @@ namespace RentaNo.Tests
     sealed class Board : IDisposable
     {
         readonly Process socat;
+        readonly string port;
         readonly List<byte> received = new List<byte>();
+
+        [DllImport("libc")]
+        static extern int kill(int pid, int signal);
 
         public Board()
         {
-            string port = Path.Combine(Path.GetTempPath(), "rentano-com1-" + Guid.NewGuid().ToString("N"));
+            port = Path.Combine(Path.GetTempPath(), "rentano-com1-" + Guid.NewGuid().ToString("N"));
             socat = Process.Start(new ProcessStartInfo("socat", "pty,link=" + port + ",raw,echo=0 STDIO")
             {
                 UseShellExecute = false,
@@ -53,6 +58,17 @@ namespace RentaNo.Tests
         {
             socat.StandardInput.BaseStream.Write(bytes, 0, bytes.Length);
             socat.StandardInput.BaseStream.Flush();
+        }
+
+        /// <summary>
+        /// Takes no more bytes: socat is stopped (SIGSTOP) and the port's buffer filled up. It
+        /// goes on (SIGCONT) after 10 s, so that a write the window cannot end still returns.
+        /// </summary>
+        public void Stall()
+        {
+            kill(socat.Id, 19);
+            Process.Start("timeout", "1 dd status=none bs=1 if=/dev/zero of=" + port).WaitForExit();
+            new Thread(() => { Thread.Sleep(10000); if (!socat.HasExited) kill(socat.Id, 18); }) { IsBackground = true }.Start();
         }
 
         public void Dispose()
@@ -200,10 +216,16 @@ namespace RentaNo.Tests
         [InlineData("12345678 123456", "Reason Given: Exception of type 'System.Exception' was thrown.\r\n")]
         public void LoadHexFileFailureIsLogged(string text, string reason)
         {
-            using (var w = Loaded(".hex", text))
+            using (new Board())
+            using (var w = Loaded(".hex", "@00000100 12345678"))
             {
+                w.Click("comConnect");
+                w.Set("txtFileName", TempFile(".hex", text));
+                w.Click("cmdLoad");
                 Assert.Contains("Failed to open file \"" + w.Text("txtFileName") + "\"\r\n" + reason, w.Log);
                 Assert.Equal("Failed to open file.", w.Text("lblStatus"));
+                Assert.Empty(w.Packets);
+                Assert.False(w.Get<Button>("cmdWrite").Enabled);
             }
         }
 
@@ -257,6 +279,32 @@ namespace RentaNo.Tests
                 Assert.EndsWith("Sending: 02 00 00 00 00 \r\nSend completed. Commands sent: 4\r\n", w.Log);
                 Assert.Equal(100, w.Get<ProgressBar>("progressBar1").Value);
                 Assert.Equal("Write operation completed", w.Text("lblStatus"));
+            }
+        }
+
+        [Fact]
+        public void WriteKeepsTheWindowLiveAndDisconnectEndsASendTheBoardNeverTakes()
+        {
+            using (var board = new Board())
+            using (var w = Loaded(".hex", "@00000100 12345678 9ABCDEF0"))
+            {
+                w.Click("comConnect");
+                board.Stall();
+                bool? loadEnabled = null;
+                var timer = new System.Windows.Forms.Timer { Interval = 200 };
+                timer.Tick += delegate
+                {
+                    timer.Stop();
+                    loadEnabled = w.Get<Button>("cmdLoad").Enabled;
+                    w.Click("comConnect");
+                };
+                timer.Start();
+                w.Click("cmdWrite");
+                timer.Stop();
+                Assert.False(loadEnabled);
+                Assert.True(w.Get<Button>("cmdLoad").Enabled);
+                Assert.Equal("Serial port not open.", w.Text("lblStatus"));
+                Assert.DoesNotContain("Send completed", w.Log);
             }
         }
 
