@@ -180,10 +180,10 @@ Public Class HexConverter
         Dim bInCont As Boolean = False
         Dim strSection As String = ""
         Dim iAddress As Integer = 0
-        Dim iNib As Integer = 0
-        Dim hashSections As New System.Collections.ArrayList
+        Dim iRowToken As Integer = 0
+        Dim listWords As New System.Collections.ArrayList
         Dim hashAddressRanges As New System.Collections.Hashtable
-        Dim hashEndAddresseRanges As New System.Collections.Hashtable
+        Dim hashEndAddressRanges As New System.Collections.Hashtable
 
         Dim DE As System.Collections.DictionaryEntry
         Dim en As System.Collections.IEnumerator
@@ -201,19 +201,19 @@ Public Class HexConverter
                 bInSection = False
             ElseIf Regex.IsMatch(arrInputs(iCounter), "CONTENTS") Then
                 bInCont = False
-                iNib = 0
+                iRowToken = 0
                 iAddress = 0
                 strSection = ""
-            ElseIf bInCont And iNib = 0 Then
+            ElseIf bInCont And iRowToken = 0 Then
                 ' A row starts with a 4 to 8 digit hex address; other tokens are skipped while
                 ' waiting for it.
                 If Regex.IsMatch(arrInputs(iCounter), "^[0-9A-F]{4,8}$") Then
                     iAddress = Convert.ToInt32(arrInputs(iCounter), 16)
-                    iNib = iNib + 1
+                    iRowToken = iRowToken + 1
 
                 End If
 
-            ElseIf bInCont And iNib < 5 Then
+            ElseIf bInCont And iRowToken < 5 Then
                 ' A row holds at most four words after its address; the first non-hex token,
                 ' such as a trailing text column, ends the section's contents.
                 If Regex.IsMatch(arrInputs(iCounter), "^[0-9A-F]{4,8}$") Then
@@ -221,17 +221,17 @@ Public Class HexConverter
                     ' "TEXT@00000100:1234ABCD", and split back apart on "@" and ":" below, so
                     ' a section name must not contain "@". A short last word is padded on the
                     ' right, so "9ABC" keeps its bytes 9A and BC at the word's first addresses.
-                    hashSections.Add(strSection & "@" & Hex(iAddress).PadLeft(8, CChar("0")) & ":" & arrInputs(iCounter).PadRight(8, CChar("0")))
+                    listWords.Add(strSection & "@" & Hex(iAddress).PadLeft(8, CChar("0")) & ":" & arrInputs(iCounter).PadRight(8, CChar("0")))
                     If Not hashAddressRanges.ContainsKey(strSection) Then
                         hashAddressRanges.Add(strSection, iAddress)
                     End If
                     ' Hashtable.Add throws on an existing key, so the old end address is
                     ' removed before the latest one is recorded.
-                    If hashEndAddresseRanges.ContainsKey(strSection) Then
-                        hashEndAddresseRanges.Remove(strSection)
+                    If hashEndAddressRanges.ContainsKey(strSection) Then
+                        hashEndAddressRanges.Remove(strSection)
                     End If
-                    hashEndAddresseRanges.Add(strSection, iAddress)
-                    iNib = iNib + 1
+                    hashEndAddressRanges.Add(strSection, iAddress)
+                    iRowToken = iRowToken + 1
                     iAddress = iAddress + 4
 
 
@@ -240,12 +240,12 @@ Public Class HexConverter
                 End If
             Else
                 If bInCont And Regex.IsMatch(arrInputs(iCounter), "^[0-9A-F]{4,8}$") Then
-                    ' When a row already holds its address and four words (iNib is 5), a hex
+                    ' When a row already holds its address and four words (iRowToken is 5), a hex
                     ' token is stepped back over so the next pass reads it as the next row's
                     ' address. Once the section's contents have ended, it is skipped.
                     iCounter = iCounter - 1
                 End If
-                iNib = 0
+                iRowToken = 0
 
             End If
 
@@ -255,26 +255,26 @@ Public Class HexConverter
             DE = en.Current
             strSection = CStr(DE.Key)
             startAddress = CInt(hashAddressRanges.Item(strSection))
-            endAddress = CInt(hashEndAddresseRanges.Item(strSection))
+            endAddress = CInt(hashEndAddressRanges.Item(strSection))
             ' Word count from first and last word address: start 0x100 and end 0x10C give (12
             ' / 4) + 1 = 4.
             length = ((endAddress - startAddress) / 4) + 1
 
 
         End While
-        en = hashSections.GetEnumerator
+        en = listWords.GetEnumerator
         Dim strFinalOut As String = ""
         Dim iPrev As Integer
         While en.MoveNext
             Dim strLine As String = en.Current
             Dim arrLine() As String = strLine.Split(CChar("@"))
-            Dim strResp As String = arrLine(0)
+            Dim strWordSection As String = arrLine(0)
             arrLine = arrLine(1).Split(CChar(":"))
             Dim strAddr As String = arrLine(0)
-            Dim strOut As String = arrLine(1)
+            Dim strWord As String = arrLine(1)
 
             ' Only code and data sections are written; every other section is dropped.
-            If strResp.Equals("TEXT") Or strResp.Equals("DATA") Or strResp.Equals("SDATA") Then
+            If strWordSection.Equals("TEXT") Or strWordSection.Equals("DATA") Or strWordSection.Equals("SDATA") Then
 
                 Dim Addr As Integer = Convert.ToInt32(strAddr, 16)
                 ' A new "@address" line starts whenever a word does not follow the previous
@@ -289,10 +289,10 @@ Public Class HexConverter
 
             End If
 
-            If strResp.Equals("TEXT") Or strResp.Equals("SDATA") Or strResp.Equals("DATA") Then
+            If strWordSection.Equals("TEXT") Or strWordSection.Equals("SDATA") Or strWordSection.Equals("DATA") Then
                 ' Words were padded to 8 digits when stored, so reversing always sees four
                 ' byte pairs.
-                strFinalOut = strFinalOut & BigToLittleEndian(strOut) & vbCrLf
+                strFinalOut = strFinalOut & BigToLittleEndian(strWord) & vbCrLf
             End If
 
         End While
@@ -303,12 +303,12 @@ Public Class HexConverter
     ''' <summary>
     ''' Reverses the four byte pairs of an 8-digit word: "12345678" becomes "78563412".
     ''' </summary>
-    Private Shared Function BigToLittleEndian(ByVal bigeWord As String) As String
+    Private Shared Function BigToLittleEndian(ByVal bigEndianWord As String) As String
         Dim i As Integer
         Dim strResult As String
 
         For i = 0 To 3
-            strResult = bigeWord.Substring(i * 2, 2) & strResult
+            strResult = bigEndianWord.Substring(i * 2, 2) & strResult
 
         Next
         Return strResult
