@@ -104,7 +104,7 @@ namespace RentaNo
         /// </summary>
         public void loadFileIntoMemory(string fileName)
         {
-            int byteCount = 0;
+            int digitCount = 0;
 
             byte byteFour = 0;
             byte byteTwo = 0;
@@ -125,29 +125,29 @@ namespace RentaNo
             try
             {
                 fileIn = new StreamReader(fileName);
-                string reader = fileIn.ReadToEnd();
+                string fileText = fileIn.ReadToEnd();
 
                 // Only a name ending in lowercase ".dump" is converted first. Any other file is
                 // read as hex text as is.
                 if (fileName.EndsWith(".dump"))
                 {
-                    reader = HexConverter.HexConverter.GenerateHexOutput(reader);
+                    fileText = HexConverter.HexConverter.GenerateHexOutput(fileText);
                 }               
 
-                for (int i = 0; i < reader.Length; i++)
+                for (int i = 0; i < fileText.Length; i++)
                 {
-                    databyte = reader[i];
+                    databyte = fileText[i];
                     // 0x40 is '@'. It is accepted only between groups; inside a group of 8 digits
                     // it aborts the load.
                     if (databyte == 0x40)
                     {
-                        if (byteCount != 0)
+                        if (digitCount != 0)
                         {
                             fileIn.Close();
-                            throw (new Exception("Found '@' symbol at invalid location. Char count was "+byteCount));
+                            throw (new Exception("Found '@' symbol at invalid location. Char count was "+digitCount));
                         }
                         addrBegin = 1;
-                        byteCount = 0;
+                        digitCount = 0;
                     }
                     else if((databyte >= 0x30 && databyte <= 0x39) || 
                         (databyte >= 0x41 && databyte <= 0x46) || 
@@ -156,8 +156,8 @@ namespace RentaNo
                         // Reached only for 0-9, A-F and a-f (0x30-0x39, 0x41-0x46, 0x61-0x66). An
                         // odd count holds the first digit of a pair; an even count completes a
                         // byte.
-                        byteCount++;
-                        if (byteCount % 2 == 1)
+                        digitCount++;
+                        if (digitCount % 2 == 1)
                         {
                             temp1 = databyte;
                         }
@@ -167,7 +167,7 @@ namespace RentaNo
                             // Text is read most significant byte first. For "12345678", byteFour =
                             // 0x12 and byteOne = 0x78. Slot 1 then takes byteOne, so the packet
                             // goes out as cmdType 78 56 34 12.
-                            switch(byteCount)
+                            switch(digitCount)
                             {
                                 case 2:
                                     byteFour = byte.Parse(""+temp1+temp2, NumberStyles.HexNumber);
@@ -184,7 +184,7 @@ namespace RentaNo
                             }
                             // Only the first word after '@' becomes type 1. addrBegin resets with
                             // the count, so later words are type 0 again.
-                            if(byteCount == 8)
+                            if(digitCount == 8)
                             {
                                 if (addrBegin == 0)
                                 {
@@ -202,7 +202,7 @@ namespace RentaNo
                                 newCmd[4] = byteFour;
 
                                 commandList.Add(newCmd);
-                                byteCount = 0;
+                                digitCount = 0;
                                 addrBegin = 0;
                             }
                         }
@@ -210,7 +210,7 @@ namespace RentaNo
                 }
                 // A trailing group shorter than 8 digits rejects the whole file. The exception has
                 // the default message, and that is what the log shows.
-                if (byteCount != 0)
+                if (digitCount != 0)
                 {
                     fileIn.Close();
                     throw (new Exception());
@@ -1013,8 +1013,8 @@ namespace RentaNo
         /// </summary>
         void sendCommands(ArrayList commandList)
         {
-            UInt32 newBaseAddr2;
-            UInt32 baseAddr = 0;
+            UInt32 word;
+            UInt32 wordSum = 0;
 
 
             txtSysLog.Text = "";
@@ -1028,13 +1028,13 @@ namespace RentaNo
                     if (((byte[])commandList[i])[0] == 0)
                     {   
                         // Rebuilds the word of a type 0 packet with slot 1 as the lowest byte:
-                        // packet 00 78 56 34 12 gives 0x12345678. The sum in baseAddr wraps modulo
+                        // packet 00 78 56 34 12 gives 0x12345678. The sum in wordSum wraps modulo
                         // 2^32 in the default unchecked context.
-                        newBaseAddr2 = (UInt32)((byte[])commandList[i])[1];
-                        newBaseAddr2 += ((UInt32)((byte[])commandList[i])[2] << 8);
-                        newBaseAddr2 += ((UInt32)((byte[])commandList[i])[3] << 16);
-                        newBaseAddr2 += ((UInt32)((byte[])commandList[i])[4] << 24);
-                        baseAddr += newBaseAddr2;
+                        word = (UInt32)((byte[])commandList[i])[1];
+                        word += ((UInt32)((byte[])commandList[i])[2] << 8);
+                        word += ((UInt32)((byte[])commandList[i])[3] << 16);
+                        word += ((UInt32)((byte[])commandList[i])[4] << 24);
+                        wordSum += word;
 
                     }
 
@@ -1080,7 +1080,7 @@ namespace RentaNo
                 }
                 txtSysLog.Text = txtSysLog.Text + "Send completed. Commands sent: " + commandList.Count + "\r\n";
                 lblStatus.Text = "Write operation completed";
-                byte[] BaseAddrBytes = System.BitConverter.GetBytes(baseAddr);
+                byte[] wordSumBytes = System.BitConverter.GetBytes(wordSum);
 
                 if (txtSysLog.Text.Length > 0)
                 {
@@ -1179,22 +1179,22 @@ namespace RentaNo
             {
                 try
                 {
-                    int comm = 0;
+                    int commandCode = 0;
                     // The codes do not follow the list order: Store Byte is 3 and Start Program is
                     // 2.
                     switch (combCode.Text)
                     {
                         case "Store Word":
-                            comm = 0;
+                            commandCode = 0;
                             break;
                         case "Set Pointer":
-                            comm = 1;
+                            commandCode = 1;
                             break;
                         case "Store Byte":
-                            comm = 3;
+                            commandCode = 3;
                             break;
                         case "Start Program":
-                            comm = 2;
+                            commandCode = 2;
                             break;
                         default:
                             throw (new Exception("Invalid selection for command code"));
@@ -1206,20 +1206,17 @@ namespace RentaNo
 
                     byte[] data = System.BitConverter.GetBytes(temp);
 
-                    byte postcode = (byte)comm;
-
-
                     // BitConverter is little-endian on x86 and x64, so slot 1 gets the lowest
                     // byte, as in loaded files. "12345678" as Store Word goes out as 00 78 56 34
                     // 12.
                     byte[] sendData = new byte[5];
-                    sendData[0] = postcode;
+                    sendData[0] = (byte)commandCode;
                     sendData[4] = data[3];
                     sendData[3] = data[2];
                     sendData[2] = data[1];
                     sendData[1] = data[0];
 
-                    comCtl.Output = (byte[])sendData;
+                    comCtl.Output = sendData;
                     while (comCtl.OutBufferCount > 0)
                     {
 
@@ -1562,12 +1559,12 @@ namespace RentaNo
         /// </summary>
         ArrayList generateSendBackInsts(int reg)
         {
-            int counter = 24;
-            int counter2 = 0;
+            int shiftAmount = 24;
+            int round = 0;
             byte[] command = new byte[5];
             byte[] tempBytes;
             ArrayList tempCmdList = new ArrayList();
-            for (counter2 = 0; counter2 < 4; counter2++)
+            for (round = 0; round < 4; round++)
             {
                 // Opcode 8 (ADDI in generateImmedInstruction) with rs = reg, rt = 26 and immediate
                 // 0 copies reg into register 26. 26 * 65536 is 26 << 16 = 0x1A0000; for reg 9 the
@@ -1588,18 +1585,18 @@ namespace RentaNo
                 tempCmdList.Add(command);
 
                 // Funct 2 (SRL in generateShiftInstruction). 0xD000 is 26 << 11 (rd = 26), 26 *
-                // 65536 is rt = 26, and counter << 6 is the shift amount. First round: 0x001A0000
-                // + 0xD000 + 0x600 + 0x02 = 0x001AD602.
+                // 65536 is rt = 26, and shiftAmount << 6 fills the shift field. First round:
+                // 0x001A0000 + 0xD000 + 0x600 + 0x02 = 0x001AD602.
                 tempInt = 0x00;
                 tempInt += 0xD000;
                 tempInt += 26 * 65536;
-                tempInt += (UInt32)(counter << 6);
+                tempInt += (UInt32)(shiftAmount << 6);
                 tempInt += 0x02;
 
-                // counter runs 24, 16, 8, 0 over the four rounds, so the shifted copies go from
-                // the most significant byte of reg down to the least. Changing the start or step
-                // changes which bytes come out and their order.
-                counter -= 8;
+                // shiftAmount runs 24, 16, 8, 0 over the four rounds, so the shifted copies go
+                // from the most significant byte of reg down to the least. Changing the start or
+                // step changes which bytes come out and their order.
+                shiftAmount -= 8;
 
                 tempBytes = System.BitConverter.GetBytes(tempInt);
                 command = new byte[5];
@@ -1650,7 +1647,6 @@ namespace RentaNo
             tempCmd[4] = tempData[0];
 
             tempCmdList.Add(tempCmd);
-            tempInt = 0;
             tempInt = 0x3C040000;
 
             tempData = System.BitConverter.GetBytes(tempInt); //LUI CMD {Bottom} 3C04 0000
@@ -1725,7 +1721,6 @@ namespace RentaNo
             tempCmd[4] = tempData[0];
 
             tempCmdList.Add(tempCmd);
-            tempInt = 0;
             tempInt = 0x3C040000;
 
             tempData = System.BitConverter.GetBytes(tempInt); //LUI CMD {Bottom} 3C04 0000
@@ -1737,7 +1732,6 @@ namespace RentaNo
             tempCmd[4] = tempData[0];
             tempCmdList.Add(tempCmd);
 
-            tempInt = 0;
             tempInt = generateRtypeInstruction(command, rd, rt, rs);
 
             tempData = System.BitConverter.GetBytes(tempInt);
@@ -1798,43 +1792,43 @@ namespace RentaNo
         /// </summary>
         UInt32 generateRtypeInstruction(string command, int rd, int rt, int rs)
         {
-            UInt32 temp = 0;
-            UInt32 temp2 = 0;
+            UInt32 instruction = 0;
+            UInt32 funct = 0;
             switch(command)
             {
                 case "ADD":
-                    temp2 = 32;
+                    funct = 32;
                     break;
                 case "ADDU":
-                    temp2 = 33;
+                    funct = 33;
                     break;
                 case "SUB":
-                    temp2 = 34;
+                    funct = 34;
                     break;
                 case "SUBU":
-                    temp2 = 35;
+                    funct = 35;
                     break;
                 case "SLT":
-                    temp2 = 42;
+                    funct = 42;
                     break;
                 case "MUL":
-                    temp2 = 2;
+                    funct = 2;
                     break;
                 case "DIV":
-                    temp2 = 26;
+                    funct = 26;
                     break;
                 case "OR":
-                    temp2 = 37;
+                    funct = 37;
                     break;
                 case "AND":
-                    temp2 = 36;
+                    funct = 36;
                     break;
             }
-            temp += (UInt32)(rd << 11);
-            temp += (UInt32)(rs << 21);
-            temp += (UInt32)(rt << 16);
-            temp += temp2;
-            return temp;
+            instruction += (UInt32)(rd << 11);
+            instruction += (UInt32)(rs << 21);
+            instruction += (UInt32)(rt << 16);
+            instruction += funct;
+            return instruction;
         }
 
 
@@ -1858,7 +1852,6 @@ namespace RentaNo
             tempCmd[4] = tempData[0];
 
             tempCmdList.Add(tempCmd);
-            tempInt = 0;
             tempInt = 0x3C040000;
 
             tempData = System.BitConverter.GetBytes(tempInt); //LUI CMD {Bottom} 3C04 0000
@@ -1870,7 +1863,6 @@ namespace RentaNo
             tempCmd[4] = tempData[0];
             tempCmdList.Add(tempCmd);
 
-            tempInt = 0;
             tempInt = generateShiftInstruction(command, rd, rt, shamt);
 
             tempData = System.BitConverter.GetBytes(tempInt);
@@ -1930,25 +1922,25 @@ namespace RentaNo
         /// </summary>
         UInt32 generateShiftInstruction(string command, int rd, int rt, int shamt)
         {
-            UInt32 temp = 0;
-            UInt32 temp2 = 0;
+            UInt32 instruction = 0;
+            UInt32 funct = 0;
             switch (command)
             {
                 case "SLL":
-                    temp2 = 0;
+                    funct = 0;
                     break;
                 case "SRL":
-                    temp2 = 2;
+                    funct = 2;
                     break;
                 case "SRA":
-                    temp2 = 3;
+                    funct = 3;
                     break;
             }
-            temp += (UInt32)(rd << 11);
-            temp += (UInt32)(rt << 16);
-            temp += (UInt32)(shamt << 6);
-            temp += temp2;
-            return temp;
+            instruction += (UInt32)(rd << 11);
+            instruction += (UInt32)(rt << 16);
+            instruction += (UInt32)(shamt << 6);
+            instruction += funct;
+            return instruction;
         }
 
         private void cmdTest_Click(object sender, System.EventArgs e)
@@ -2041,7 +2033,7 @@ namespace RentaNo
                     memLocBytes[2] = memLoc[1];
                     memLocBytes[1] = memLoc[0];
 
-                    comCtl.Output = (byte[])memLocBytes;
+                    comCtl.Output = memLocBytes;
                     while (comCtl.OutBufferCount > 0)
                     {
 
@@ -2069,7 +2061,7 @@ namespace RentaNo
                     memLocBytes[2] = memLoc[1];
                     memLocBytes[1] = memLoc[0];
 
-                    comCtl.Output = (byte[])memLocBytes;
+                    comCtl.Output = memLocBytes;
                     while (comCtl.OutBufferCount > 0)
                     {
 
@@ -2119,7 +2111,6 @@ namespace RentaNo
             tempCmd[4] = tempData[0];
 
             tempCmdList.Add(tempCmd);
-            tempInt = 0;
             tempInt = 0x3C040000;
 
             tempData = System.BitConverter.GetBytes(tempInt); //LUI CMD {Bottom} 3C04 0000
@@ -2131,11 +2122,10 @@ namespace RentaNo
             tempCmd[4] = tempData[0];
             tempCmdList.Add(tempCmd);
 
-            int com = int.Parse(txtMemLoc.Text, System.Globalization.NumberStyles.HexNumber);
+            int address = int.Parse(txtMemLoc.Text, System.Globalization.NumberStyles.HexNumber);
             // The cast to UInt32 comes before the shift so that a negative parse gives a clean
             // upper half. 0x80001234 gives 0x8000, not a sign-extended value.
-            int imd = (int)((UInt32)com >> 16);
-            tempInt = 0;
+            int imd = (int)((UInt32)address >> 16);
             tempInt = generateImmedInstruction("LUI", 8, 8, imd);
 
             tempData = System.BitConverter.GetBytes(tempInt);
@@ -2147,13 +2137,9 @@ namespace RentaNo
             tempCmd[4] = tempData[0];
             tempCmdList.Add(tempCmd);
 
-            tempInt = 0;
             // The ushort cast keeps only the low 16 bits, zero-extended, so the ORI immediate
             // stays in 0..0xFFFF. 0x80001234 gives 0x1234.
-            ushort tempShort = (ushort)com;
-            int tempImmd = (Int32)tempShort;
-
-            tempInt = generateImmedInstruction("ORI", 8, 8, tempImmd);
+            tempInt = generateImmedInstruction("ORI", 8, 8, (ushort)address);
             
             tempData = System.BitConverter.GetBytes(tempInt);
             tempCmd = new byte[5];
@@ -2164,7 +2150,6 @@ namespace RentaNo
             tempCmd[4] = tempData[0];
             tempCmdList.Add(tempCmd);
 
-            tempInt = 0;
             // Opcode 35 for Word, 36 for Byte. 16777216 is 8 << 21 (rs = 8, the address register)
             // and 589824 is 9 << 16 (rt = 9, the destination); the immediate is 0.
             tempInt = (cmbDataType.SelectedIndex == 0) ? (UInt32)35 : (UInt32)36; //LW instruction
